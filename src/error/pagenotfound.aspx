@@ -1,0 +1,2 @@
+<%@ Page %>
+<html><body><h1>Page not found</h1></body></html>
