@@ -70,10 +70,10 @@ Public Class global_asax
         Application.Lock()
         If Session("UserID") IsNot Nothing Then
             CType(Application("ActiveUsers"), List(Of String)).Remove(CStr(Session("UserID")))
-            Dim users As List(Of String) = CType(Application("LastActiveSessionTime"), List(Of String))
+            Dim lastActiveSessionTimes As List(Of String) = CType(Application("LastActiveSessionTime"), List(Of String))
             ' Entries are removed when their text contains the user ID, not only on exact match,
             ' so any entry holding that ID as a substring goes too.
-            users.RemoveAll(Function(x) x.Contains(CStr(Session("UserID"))))
+            lastActiveSessionTimes.RemoveAll(Function(x) x.Contains(CStr(Session("UserID"))))
 
 
         End If
